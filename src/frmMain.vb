@@ -21,7 +21,7 @@ Partial Public Class frmMain
 
     Public Sub WaitUSecs(ByRef uSecs As Double)
         Dim uSecVal As Double
-        uSecVal = TicksPerUsec * uSecs
+        uSecVal = uSecs
         StartTimer()
         Do
         Loop While ElapsedTime() < uSecVal
