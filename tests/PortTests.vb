@@ -1,0 +1,31 @@
+''' <summary>Choosing the port and the baud rate in the window.</summary>
+Public Class PortTests
+    <Fact>
+    Public Sub ChoosingPortAndBaudRateSavesThemAndOpensThePort()
+        Using Run As New ProgramRun("101 application 78 4 0")
+            Dim Port As String = Path.Combine(Run.Folder, "COM1")
+            Dim Settings = Bootloader.My.MySettings.Default
+            Settings.CommPort = ""
+            ' No COM argument, so the list decides; the stand-in's port is added as the list
+            ' would show it, and chosen while start-up looks for a sensor.
+            Run.Run({},
+                    Function(Form)
+                        If Not Form.Visible Then Return False
+                        Form.cbbCOMPorts.Items.Add(Port)
+                        Form.cbbCOMPorts.SelectedItem = Port
+                        Return True
+                    End Function,
+                    Function(Form) ProgramRun.Started(Form),
+                    Function(Form)
+                        Form.cbbBaudRates.SelectedItem = "57600"
+                        Form.btnRefreshPortList.PerformClick()
+                        Assert.Equal(New Microsoft.VisualBasic.Devices.Ports().SerialPortNames.Count, Form.cbbCOMPorts.Items.Count)
+                        Assert.DoesNotContain(Port, Form.cbbCOMPorts.Items.Cast(Of String))
+                        Return True
+                    End Function)
+            Assert.Contains("Port " & Port & " opened", Run.Messages)
+            Assert.Equal(Port, Settings.CommPort)
+            Assert.Equal("57600", Settings.Baud)
+        End Using
+    End Sub
+End Class

@@ -1,0 +1,165 @@
+''' <summary>
+''' Puts the sensor's stand-in behind a pseudo-terminal named COM1 in a new working folder, runs the
+''' program as its own start does (My.MyApplication.Main) and drives it from a Windows Forms timer:
+''' each step is tried on every tick until it returns True. Message boxes are answered with the
+''' button that Answers names for their title (else No, or their only button), and their titles
+''' are kept in Boxes.
+''' </summary>
+Friend Class ProgramRun
+    Implements IDisposable
+
+    Friend ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+    Friend ReadOnly Answers As New Dictionary(Of String, String)
+    Friend ReadOnly Boxes As New List(Of String)
+    Friend Messages As String = ""
+    Private ReadOnly Socat As Process
+    Private ReadOnly SensorLog As New Text.StringBuilder
+
+    Friend Sub New(ByVal SensorArgs As String)
+        Directory.CreateDirectory(Folder)
+        Environment.CurrentDirectory = Folder
+        Dim Sensor As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sensor.exe")
+        Dim Info As New ProcessStartInfo("socat", "pty,raw,echo=0,link=COM1 ""EXEC:mono " & Sensor & " " & SensorArgs & """")
+        Info.UseShellExecute = False
+        Info.RedirectStandardError = True
+        Socat = Process.Start(Info)
+        AddHandler Socat.ErrorDataReceived, Sub(s, e) Append(e.Data)
+        Socat.BeginErrorReadLine()
+        Dim Deadline As Date = Now.AddSeconds(10)
+        While Not SensorSaid("sensor code") And Now < Deadline
+            Thread.Sleep(50)
+        End While
+        Bootloader.My.MySettings.Default.LastHexFilePath = ""
+        Bootloader.My.MySettings.Default.InitialBrowseFolder = ""
+        OverallSuccess = False
+    End Sub
+
+    Private Sub Append(ByVal Line As String)
+        SyncLock SensorLog
+            SensorLog.AppendLine(Line)
+        End SyncLock
+    End Sub
+
+    ''' <summary>What the stand-in has written to standard error so far.</summary>
+    Friend ReadOnly Property SensorOutput As String
+        Get
+            SyncLock SensorLog
+                Return SensorLog.ToString()
+            End SyncLock
+        End Get
+    End Property
+
+    Friend Function SensorSaid(ByVal Text As String) As Boolean
+        Return SensorOutput.Contains(Text)
+    End Function
+
+    ''' <summary>Start-up is over: the path box has been filled.</summary>
+    Friend Shared Function Started(ByVal Form As frmMain) As Boolean
+        Return Form.txtHexFilePath.Text <> ""
+    End Function
+
+    Friend Shared Function Shows(ByVal Form As frmMain, ByVal Text As String) As Boolean
+        Return Form.lstMessages.Items.Cast(Of Object).Any(Function(Item) Item.ToString().Contains(Text))
+    End Function
+
+    ''' <summary>
+    ''' Runs the program with these arguments until every step has returned True and the program
+    ''' has ended. The window is closed after the last step if it is still open.
+    ''' </summary>
+    Friend Sub Run(ByVal Args() As String, ByVal ParamArray Steps() As Func(Of frmMain, Boolean))
+        Dim StepIndex As Integer = 0
+        Dim Failure As String = Nothing
+        Try
+            OnProgramThread(
+            Sub()
+                ' Two timers: under Mono a timer does not tick again while its own tick runs, and a
+                ' step may be waiting on a message box.
+                Dim Answerer As New Windows.Forms.Timer With {.Interval = 50}
+                AddHandler Answerer.Tick, Sub() AnswerBoxes()
+                Dim Driver As New Windows.Forms.Timer With {.Interval = 50}
+                Dim Deadline As Date = Now.AddSeconds(60)
+                AddHandler Driver.Tick,
+                    Sub()
+                        Dim Form As frmMain = Application.OpenForms.OfType(Of frmMain).FirstOrDefault()
+                        If Form Is Nothing Then Exit Sub
+                        Messages = String.Join(vbLf, Form.lstMessages.Items.Cast(Of Object))
+                        If Now > Deadline Then
+                            Failure = "step " & StepIndex & " did not happen in time"
+                            StepIndex = Steps.Length
+                        End If
+                        Try
+                            If StepIndex < Steps.Length AndAlso Steps(StepIndex)(Form) Then StepIndex += 1
+                        Catch ex As Exception
+                            Failure = "step " & StepIndex & ": " & ex.ToString()
+                            StepIndex = Steps.Length
+                        End Try
+                        If StepIndex = Steps.Length Then Form.Close()
+                    End Sub
+                Answerer.Start()
+                Driver.Start()
+                Bootloader.My.MyApplication.Main(Args)
+                Driver.Dispose()
+                Answerer.Dispose()
+            End Sub)
+        Catch ex As TimeoutException
+            Failure = "the program did not end after step " & StepIndex
+        End Try
+        If Failure IsNot Nothing Then
+            Throw New Xunit.Sdk.XunitException(Failure & vbLf & "Message boxes: " & String.Join(", ", Boxes) &
+                                               vbLf & "Sensor: " & SensorOutput & vbLf & "Messages: " & Messages)
+        End If
+    End Sub
+
+    ' Mono's Windows Forms posts every thread's work to the thread that first made a control, so
+    ' everything that makes a control runs on this one thread, one job at a time.
+    Private Shared ReadOnly Jobs As New Concurrent.BlockingCollection(Of Action)
+    Private Shared ProgramThread As Thread
+
+    Friend Shared Sub OnProgramThread(ByVal Job As Action)
+        Dim Done As New ManualResetEventSlim
+        Dim Failed As Exception = Nothing
+        SyncLock Jobs
+            If ProgramThread Is Nothing Then
+                ProgramThread = New Thread(Sub()
+                                               For Each Queued As Action In Jobs.GetConsumingEnumerable()
+                                                   Queued()
+                                               Next
+                                           End Sub)
+                ProgramThread.IsBackground = True
+                ProgramThread.SetApartmentState(ApartmentState.STA)
+                ProgramThread.Start()
+            End If
+        End SyncLock
+        Jobs.Add(Sub()
+                     Try
+                         Job()
+                     Catch ex As Exception
+                         Failed = ex
+                     End Try
+                     Done.Set()
+                 End Sub)
+        If Not Done.Wait(90000) Then Throw New TimeoutException("the program did not end")
+        If Failed IsNot Nothing Then Throw New Exception(Failed.Message, Failed)
+    End Sub
+
+    ' A message box under Mono is a form of its own; it is answered by pressing its button.
+    Private Sub AnswerBoxes()
+        For Each Box As Form In Application.OpenForms.Cast(Of Form).Where(Function(Open) Not TypeOf Open Is frmMain).ToList()
+            Dim Title As String = Box.Text.Trim()
+            Boxes.Add(Title)
+            Dim Answer As String = "No"
+            Answers.TryGetValue(Title, Answer)
+            Dim Buttons As List(Of Button) = Box.Controls.OfType(Of Button).ToList()
+            Dim Chosen As Button = Buttons.FirstOrDefault(Function(B) B.Text.Replace("&", "") = Answer)
+            If Chosen Is Nothing Then Chosen = Buttons.First()
+            Chosen.PerformClick()
+        Next
+    End Sub
+
+    Friend Sub Dispose() Implements IDisposable.Dispose
+        Environment.CurrentDirectory = Path.GetTempPath()
+        If Not Socat.HasExited Then Socat.Kill()
+        Socat.WaitForExit(5000)
+        Directory.Delete(Folder, True)
+    End Sub
+End Class
