@@ -281,7 +281,7 @@ Partial Public Class frmMain
 
             If Not SetSensorCode(BootloaderIsRunning) Then Exit Sub
 
-            HexFileToArray()
+            If Not HexFileToArray() Then Exit Sub
             If Not CorrectFirmwareForModel() Then Exit Sub
 
             ' Application code must be asked to enter the bootloader. The 300 ms wait gives it

@@ -147,11 +147,19 @@ Friend Class ProgramRun
         For Each Box As Form In Application.OpenForms.Cast(Of Form).Where(Function(Open) Not TypeOf Open Is frmMain).ToList()
             Dim Title As String = Box.Text.Trim()
             Boxes.Add(Title)
-            Dim Answer As String = "No"
-            Answers.TryGetValue(Title, Answer)
+            Dim Answer As String = Nothing
+            If Not Answers.TryGetValue(Title, Answer) Then Answer = "No"
             Dim Buttons As List(Of Button) = Box.Controls.OfType(Of Button).ToList()
             Dim Chosen As Button = Buttons.FirstOrDefault(Function(B) B.Text.Replace("&", "") = Answer)
-            If Chosen Is Nothing Then Chosen = Buttons.First()
+            Dim FileName As ComboBox = Box.Controls.OfType(Of ComboBox).FirstOrDefault(Function(C) C.DropDownStyle = ComboBoxStyle.DropDown)
+            If Chosen IsNot Nothing Then
+            ElseIf FileName IsNot Nothing Then
+                ' A file dialog: the answer is the file's path, typed in and opened.
+                FileName.Text = Answer
+                Chosen = Buttons.First(Function(B) B.Text = "Open")
+            Else
+                Chosen = Buttons.First()
+            End If
             Chosen.PerformClick()
         Next
     End Sub
