@@ -5,7 +5,7 @@ Public Class DetectionTests
         Using Run As New ProgramRun("101 application 78 4 0")
             Run.Run({"COM1"},
                     Function(Form)
-                        If Not ProgramRun.Started(Form) Then Return False
+                        If Not Started(Form) Then Return False
                         Assert.Equal("YES", Form.lblSensorDetectedYesNo.Text)
                         Assert.Equal(Drawing.Color.LightGreen, Form.lblSensorDetectedYesNo.BackColor)
                         Assert.True(Form.btnProgram.Enabled)
@@ -20,7 +20,7 @@ Public Class DetectionTests
     <Fact>
     Public Sub BootloaderIsDetectedAndItsCodeReadThrough0x82()
         Using Run As New ProgramRun("101 bootloader 78 4 0")
-            Run.Run({"COM1"}, Function(Form) ProgramRun.Started(Form) AndAlso Form.txtHexFilePath.Text = "PulStar V 95 ver78.hex")
+            Run.Run({"COM1"}, Function(Form) Started(Form) AndAlso Form.txtHexFilePath.Text = "PulStar V 95 ver78.hex")
             Assert.Contains("Sensor's Bootloader is running", Run.Messages)
             Assert.Contains("Sensor Code = 101.", Run.Messages)
             Assert.Contains("Bootloader Version = 4.", Run.Messages)
@@ -31,10 +31,10 @@ Public Class DetectionTests
     <Fact>
     Public Sub FirmwareFrom100OnPicksTheNewImageNamedForTheSensorMaker()
         Using Run As New ProgramRun("101 application 102 4 0")
-            Run.Run({"COM1"}, Function(Form) ProgramRun.Started(Form) AndAlso Form.txtHexFilePath.Text = "PulStar V 95 ver102.hex")
+            Run.Run({"COM1"}, Function(Form) Started(Form) AndAlso Form.txtHexFilePath.Text = "PulStar V 95 ver102.hex")
         End Using
         Using Run As New ProgramRun("101 application 102 4 0")
-            Run.Run({"COM1", "APPTITLE=OMEGA"}, Function(Form) ProgramRun.Started(Form) AndAlso Form.txtHexFilePath.Text = "LVU33A ver101.hex")
+            Run.Run({"COM1", "APPTITLE=OMEGA"}, Function(Form) Started(Form) AndAlso Form.txtHexFilePath.Text = "LVU33A ver101.hex")
         End Using
     End Sub
 
@@ -44,7 +44,7 @@ Public Class DetectionTests
             Dim HexPath As String = Path.Combine(Run.Folder, "last.hex")
             File.WriteAllText(HexPath, ":00000001FF")
             Bootloader.My.MySettings.Default.LastHexFilePath = HexPath
-            Run.Run({"COM1"}, Function(Form) ProgramRun.Started(Form) AndAlso Form.txtHexFilePath.Text = HexPath)
+            Run.Run({"COM1"}, Function(Form) Started(Form) AndAlso Form.txtHexFilePath.Text = HexPath)
             Assert.Contains("Sensor Description Code of 200 received", Run.Messages)
         End Using
     End Sub

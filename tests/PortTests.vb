@@ -15,7 +15,7 @@ Public Class PortTests
                         Form.cbbCOMPorts.SelectedItem = Port
                         Return True
                     End Function,
-                    Function(Form) ProgramRun.Started(Form),
+                    Function(Form) Started(Form),
                     Function(Form)
                         Form.cbbBaudRates.SelectedItem = "57600"
                         Form.btnRefreshPortList.PerformClick()

@@ -29,9 +29,7 @@ Friend Class ProgramRun
         While Not SensorSaid("sensor code") And Now < Deadline
             Thread.Sleep(50)
         End While
-        Bootloader.My.MySettings.Default.LastHexFilePath = ""
-        Bootloader.My.MySettings.Default.InitialBrowseFolder = ""
-        OverallSuccess = False
+        OnProgramThread(Sub() OverallSuccess = False)
     End Sub
 
     Private Sub Append(ByVal Line As String)
@@ -51,15 +49,6 @@ Friend Class ProgramRun
 
     Friend Function SensorSaid(ByVal Text As String) As Boolean
         Return SensorOutput.Contains(Text)
-    End Function
-
-    ''' <summary>Start-up is over: the path box has been filled.</summary>
-    Friend Shared Function Started(ByVal Form As frmMain) As Boolean
-        Return Form.txtHexFilePath.Text <> ""
-    End Function
-
-    Friend Shared Function Shows(ByVal Form As frmMain, ByVal Text As String) As Boolean
-        Return Form.lstMessages.Items.Cast(Of Object).Any(Function(Item) Item.ToString().Contains(Text))
     End Function
 
     ''' <summary>
@@ -88,7 +77,7 @@ Friend Class ProgramRun
                             StepIndex = Steps.Length
                         End If
                         Try
-                            If StepIndex < Steps.Length AndAlso Steps(StepIndex)(Form) Then StepIndex += 1
+                            If StepIndex < Steps.Length AndAlso Steps(StepIndex) IsNot Nothing AndAlso Steps(StepIndex)(Form) Then StepIndex += 1
                         Catch ex As Exception
                             Failure = "step " & StepIndex & ": " & ex.ToString()
                             StepIndex = Steps.Length
@@ -100,6 +89,9 @@ Friend Class ProgramRun
                 Bootloader.My.MyApplication.Main(Args)
                 Driver.Dispose()
                 Answerer.Dispose()
+                If Failure Is Nothing AndAlso StepIndex < Steps.Length AndAlso Steps(StepIndex) IsNot Nothing Then
+                    Failure = "the program ended before step " & StepIndex
+                End If
             End Sub)
         Catch ex As TimeoutException
             Failure = "the program did not end after step " & StepIndex
@@ -120,7 +112,10 @@ Friend Class ProgramRun
         Dim Failed As Exception = Nothing
         SyncLock Jobs
             If ProgramThread Is Nothing Then
+                ' My.Settings saves itself when the My.Application of the thread that first reads it
+                ' shuts down, so this thread reads it first.
                 ProgramThread = New Thread(Sub()
+                                               Dim Settings = Bootloader.My.MySettings.Default
                                                For Each Queued As Action In Jobs.GetConsumingEnumerable()
                                                    Queued()
                                                Next
@@ -164,6 +159,30 @@ Friend Class ProgramRun
         Next
     End Sub
 
+    ''' <summary>
+    ''' Writes a firmware file for the sensor code into the folder: Extra data records, then the
+    ''' record at 7DBC that carries the code, then the end record unless told not to.
+    ''' </summary>
+    Friend Function HexFile(ByVal SensorCode As Byte, ByVal Extra As Integer, Optional ByVal EndRecord As Boolean = True) As String
+        Dim Lines As New List(Of String)
+        For I As Integer = 0 To Extra - 1
+            Lines.Add(Record(I * 16, 0, CByte(I), 0))
+        Next
+        Lines.Add(Record(&H7DBC, 0, SensorCode, 1))
+        If EndRecord Then Lines.Add(":00000001FF")
+        Dim FilePath As String = Path.Combine(Folder, "firmware.hex")
+        File.WriteAllLines(FilePath, Lines)
+        Return FilePath
+    End Function
+
+    ' An Intel HEX record with its checksum.
+    Private Shared Function Record(ByVal Address As Integer, ByVal RecordType As Integer, ByVal ParamArray Data() As Byte) As String
+        Dim Bytes As New List(Of Byte) From {CByte(Data.Length), CByte(Address \ 256), CByte(Address Mod 256), CByte(RecordType)}
+        Bytes.AddRange(Data)
+        Bytes.Add(CByte((256 - Bytes.Sum(Function(B) CInt(B)) Mod 256) Mod 256))
+        Return ":" & String.Concat(Bytes.Select(Function(B) B.ToString("X2")))
+    End Function
+
     Friend Sub Dispose() Implements IDisposable.Dispose
         Environment.CurrentDirectory = Path.GetTempPath()
         If Not Socat.HasExited Then Socat.Kill()
@@ -171,3 +190,37 @@ Friend Class ProgramRun
         Directory.Delete(Folder, True)
     End Sub
 End Class
+
+''' <summary>Steps for ProgramRun.Run.</summary>
+Friend Module Steps
+    ''' <summary>A step that waits for the program to end by itself.</summary>
+    Friend ReadOnly EndsByItself As Func(Of frmMain, Boolean) = Nothing
+
+    ''' <summary>Start-up is over: the path box has been filled.</summary>
+    Friend Function Started(ByVal Form As frmMain) As Boolean
+        Return Form.txtHexFilePath.Text <> ""
+    End Function
+
+    Friend Function Shows(ByVal Form As frmMain, ByVal Text As String) As Boolean
+        Return Form.lstMessages.Items.Cast(Of Object).Any(Function(Item) Item.ToString().Contains(Text))
+    End Function
+
+    Friend Function PressProgram(ByVal Form As frmMain) As Boolean
+        If Not Started(Form) Then Return False
+        Form.btnProgram.PerformClick()
+        Return True
+    End Function
+
+    ''' <summary>Types the path into the path box once start-up is over, then presses Program Sensor.</summary>
+    Friend Function ProgramFile(ByVal FilePath As String) As Func(Of frmMain, Boolean)
+        Return Function(Form)
+                   If Not Started(Form) Then Return False
+                   Form.txtHexFilePath.Text = FilePath
+                   Return PressProgram(Form)
+               End Function
+    End Function
+
+    Friend Function Programmed(ByVal Form As frmMain) As Boolean
+        Return OverallSuccess AndAlso Form.btnProgram.Enabled
+    End Function
+End Module

@@ -1,45 +1,5 @@
 ''' <summary>Program Sensor, pressed as a user presses it, with the sensor's stand-in.</summary>
 Public Class ProgrammingTests
-    ' An Intel HEX record with its checksum.
-    Private Shared Function Record(ByVal Address As Integer, ByVal RecordType As Integer, ByVal ParamArray Data() As Byte) As String
-        Dim Bytes As New List(Of Byte) From {CByte(Data.Length), CByte(Address \ 256), CByte(Address Mod 256), CByte(RecordType)}
-        Bytes.AddRange(Data)
-        Bytes.Add(CByte((256 - Bytes.Sum(Function(B) CInt(B)) Mod 256) Mod 256))
-        Return ":" & String.Concat(Bytes.Select(Function(B) B.ToString("X2")))
-    End Function
-
-    ' A firmware file for the sensor code, with Extra data records before the code's record.
-    Private Shared Function HexFile(ByVal Run As ProgramRun, ByVal SensorCode As Byte, ByVal Extra As Integer, Optional ByVal EndRecord As Boolean = True) As String
-        Dim Lines As New List(Of String)
-        For I As Integer = 0 To Extra - 1
-            Lines.Add(Record(I * 16, 0, CByte(I), 0))
-        Next
-        Lines.Add(Record(&H7DBC, 0, SensorCode, 1))
-        If EndRecord Then Lines.Add(":00000001FF")
-        Dim FilePath As String = Path.Combine(Run.Folder, "firmware.hex")
-        File.WriteAllLines(FilePath, Lines)
-        Return FilePath
-    End Function
-
-    Private Shared Function PressProgram(ByVal Form As frmMain) As Boolean
-        If Not ProgramRun.Started(Form) Then Return False
-        Form.btnProgram.PerformClick()
-        Return True
-    End Function
-
-    ' Types the path into the path box once start-up is over, then presses Program Sensor.
-    Private Shared Function ProgramFile(ByVal FilePath As String) As Func(Of frmMain, Boolean)
-        Return Function(Form)
-                   If Not ProgramRun.Started(Form) Then Return False
-                   Form.txtHexFilePath.Text = FilePath
-                   Return PressProgram(Form)
-               End Function
-    End Function
-
-    Private Shared Function Programmed(ByVal Form As frmMain) As Boolean
-        Return OverallSuccess AndAlso Form.btnProgram.Enabled
-    End Function
-
     <Fact>
     Public Sub EmbeddedImageIsProgrammedThroughTheBootloader()
         Using Run As New ProgramRun("101 application 78 4 0")
@@ -65,14 +25,14 @@ Public Class ProgrammingTests
     <Fact>
     Public Sub BrowsedHexFileIsProgrammedLineByLine()
         Using Run As New ProgramRun("101 application 78 4 0")
-            Dim FilePath As String = HexFile(Run, 101, 40)
+            Dim FilePath As String = Run.HexFile(101, 40)
             Run.Answers("Open") = FilePath
             Dim Settings = Bootloader.My.MySettings.Default
             ' Mono's dialog opens nothing from the default c:\, which is no folder here.
             Settings.InitialBrowseFolder = Path.GetTempPath()
             Run.Run({"COM1"},
                     Function(Form)
-                        If Not ProgramRun.Started(Form) Then Return False
+                        If Not Started(Form) Then Return False
                         Form.btnBrowse.PerformClick()
                         Assert.Equal(FilePath, Form.txtHexFilePath.Text)
                         Assert.Equal(FilePath, Settings.LastHexFilePath)
@@ -96,14 +56,14 @@ Public Class ProgrammingTests
     <Fact>
     Public Sub FileForAnotherModelIsRefusedUnlessTheFactoryVersionSaysYes()
         Using Run As New ProgramRun("101 application 78 4 0")
-            Run.Run({"COM1"}, ProgramFile(HexFile(Run, 102, 1)))
+            Run.Run({"COM1"}, ProgramFile(Run.HexFile(102, 1)))
             Assert.Contains("File/Sensor Mismatch", Run.Boxes)
             Assert.False(Run.SensorSaid("command 135"))
             Assert.False(Run.SensorSaid("line "))
         End Using
         Using Run As New ProgramRun("101 application 78 4 0")
             Run.Answers("File/Sensor Mismatch") = "Yes"
-            Run.Run({"COM1", "FACTORY5550100123"}, ProgramFile(HexFile(Run, 102, 1)), AddressOf Programmed)
+            Run.Run({"COM1", "FACTORY5550100123"}, ProgramFile(Run.HexFile(102, 1)), AddressOf Programmed)
             Assert.True(Run.SensorSaid("programming done"))
         End Using
     End Sub
@@ -111,13 +71,13 @@ Public Class ProgrammingTests
     <Fact>
     Public Sub FileWithoutEndRecordIsSentOnlyWhenTheUserSaysYes()
         Using Run As New ProgramRun("101 bootloader 78 4 0")
-            Run.Run({"COM1"}, ProgramFile(HexFile(Run, 101, 1, EndRecord:=False)))
+            Run.Run({"COM1"}, ProgramFile(Run.HexFile(101, 1, EndRecord:=False)))
             Assert.Contains("Suspicious File", Run.Boxes)
             Assert.False(Run.SensorSaid("start bootloading"))
         End Using
         Using Run As New ProgramRun("101 bootloader 78 4 0")
             Run.Answers("Suspicious File") = "Yes"
-            Run.Run({"COM1"}, ProgramFile(HexFile(Run, 101, 1, EndRecord:=False)), Function(Form) Run.SensorSaid("line 1: "))
+            Run.Run({"COM1"}, ProgramFile(Run.HexFile(101, 1, EndRecord:=False)), Function(Form) Run.SensorSaid("line 1: "))
         End Using
     End Sub
 
@@ -129,7 +89,7 @@ Public Class ProgrammingTests
             Assert.False(Run.SensorSaid("start bootloading"))
         End Using
         Using Run As New ProgramRun("101 bootloader 78 4 0")
-            Dim FilePath As String = HexFile(Run, 101, 2)
+            Dim FilePath As String = Run.HexFile(101, 2)
             Dim Lines As String() = File.ReadAllLines(FilePath)
             Lines(1) = Lines(1).Substring(0, Lines(1).Length - 2) & "00"
             File.WriteAllLines(FilePath, Lines)

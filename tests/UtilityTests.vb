@@ -11,30 +11,30 @@ Public Class UtilityTests
     Public Sub ApplicationCodeCommandsCarryTheIDTag()
         Using Run As New ProgramRun("101 application 78 4 7")
             Run.Run({"COM1", "FACTORY5550100123"},
-                    Function(Form) ProgramRun.Started(Form),
+                    Function(Form) Started(Form),
                     Function(Form)
                         Form.txtIDTag.Text = "7"
                         Return Press(Form, Form.btnStatusRequest)
                     End Function,
-                    Function(Form) ProgramRun.Shows(Form, "Response: 170 3 101 78 7"),
+                    Function(Form) Shows(Form, "Response: 170 3 101 78 7"),
                     Function(Form)
                         Form.txtIDTag.Text = "5"
                         Return Press(Form, Form.btnEnterBootloader)
                     End Function,
                     Function(Form) Run.SensorSaid("command 135 for ID tag 5 ignored"),
                     Function(Form)
-                        Assert.False(ProgramRun.Shows(Form, "Sensor Verified"))
+                        Assert.False(Shows(Form, "Sensor Verified"))
                         Form.txtIDTag.Text = "0"
                         Return Press(Form, Form.btnEnterBootloader)
                     End Function,
-                    Function(Form) ProgramRun.Shows(Form, "Sensor Verified it is entering the Bootloader"),
-                    Function(Form) Press(Form, Form.btn19200Baud) AndAlso ProgramRun.Shows(Form, "19200 baud, Port COM1 opened"),
+                    Function(Form) Shows(Form, "Sensor Verified it is entering the Bootloader"),
+                    Function(Form) Press(Form, Form.btn19200Baud) AndAlso Shows(Form, "19200 baud, Port COM1 opened"),
                     Function(Form)
                         Press(Form, Form.btnConstantStatusRequests)
                         Assert.Equal("&Disable Constant Status Requests", Form.btnConstantStatusRequests.Text)
                         Return True
                     End Function,
-                    Function(Form) ProgramRun.Shows(Form, "Response: 170 132 252 253 254"),
+                    Function(Form) Shows(Form, "Response: 170 132 252 253 254"),
                     Function(Form)
                         Press(Form, Form.btnConstantStatusRequests)
                         Assert.Equal("&Enable Constant Status Requests", Form.btnConstantStatusRequests.Text)
@@ -48,12 +48,12 @@ Public Class UtilityTests
     Public Sub BootloaderCommandsAndSingleBytes()
         Using Run As New ProgramRun("101 bootloader 78 4 0")
             Run.Run({"COM1", "FACTORY5550100123"},
-                    Function(Form) ProgramRun.Started(Form) AndAlso Press(Form, Form.btnBLverRequest),
-                    Function(Form) ProgramRun.Shows(Form, "Bootloader Version = 4."),
+                    Function(Form) Started(Form) AndAlso Press(Form, Form.btnBLverRequest),
+                    Function(Form) Shows(Form, "Bootloader Version = 4."),
                     Function(Form) Press(Form, Form.btnChangeBaud),
-                    Function(Form) ProgramRun.Shows(Form, "Sensor confirmed requested baud rate."),
+                    Function(Form) Shows(Form, "Sensor confirmed requested baud rate."),
                     Function(Form) Press(Form, Form.btnSensorCode),
-                    Function(Form) ProgramRun.Shows(Form, "Sensor Code = 101."),
+                    Function(Form) Shows(Form, "Sensor Code = 101."),
                     Function(Form)
                         ' 0x89 in hex and then 137, its checksum, in decimal: the bootloader's
                         ' version request, sent a byte at a time.
@@ -63,7 +63,7 @@ Public Class UtilityTests
                         Form.btnSendByte.PerformClick()
                         Return True
                     End Function,
-                    Function(Form) ProgramRun.Shows(Form, "Serial Byte = 141"),
+                    Function(Form) Shows(Form, "Serial Byte = 141"),
                     Function(Form)
                         Form.txtByteToSend.Text = "256"
                         Return Press(Form, Form.btnSendByte)

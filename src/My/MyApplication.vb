@@ -40,7 +40,7 @@ Namespace My
                             frmMain.SyrifenSensor = False
                             frmMain.M300AppTitle = "Omega Sensors"
                         End If
-                        If Mid(Str, 10, 5) = "SYRIFEN" Then
+                        If Mid(Str, 10, 7) = "SYRIFEN" Then
                             frmMain.SyrifenSensor = True
                             frmMain.M300AppTitle = "SyrifenSonic Software"
                         End If
