@@ -140,12 +140,7 @@ Public Class OptionTests
             Port = Path.Combine(Run.Folder, "COM1")
             Run.Answers("Open") = FilePath
             Run.Run({},
-                    Function(Form)
-                        If Not Form.Visible Then Return False
-                        Form.cbbCOMPorts.Items.Add(Port)
-                        Form.cbbCOMPorts.SelectedItem = Port
-                        Return True
-                    End Function,
+                    ChoosePort(Port),
                     Function(Form)
                         If Not Started(Form) Then Return False
                         Form.cbbBaudRates.SelectedItem = "38400"

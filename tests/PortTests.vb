@@ -6,16 +6,11 @@ Public Class PortTests
             Dim Port As String = Path.Combine(Run.Folder, "COM1")
             Dim Settings = Bootloader.My.MySettings.Default
             Settings.CommPort = ""
-            ' No COM argument, so the list decides; the stand-in's port is added as the list
-            ' would show it, and chosen while start-up looks for a sensor.
+            ' No COM argument, so the list decides; the stand-in's port is chosen while start-up
+            ' looks for a sensor.
             Run.Run({},
-                    Function(Form)
-                        If Not Form.Visible Then Return False
-                        Form.cbbCOMPorts.Items.Add(Port)
-                        Form.cbbCOMPorts.SelectedItem = Port
-                        Return True
-                    End Function,
-                    Function(Form) Started(Form),
+                    ChoosePort(Port),
+                    AddressOf Started,
                     Function(Form)
                         Form.cbbBaudRates.SelectedItem = "57600"
                         Form.btnRefreshPortList.PerformClick()

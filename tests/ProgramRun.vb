@@ -53,7 +53,8 @@ Friend Class ProgramRun
 
     ''' <summary>
     ''' Runs the program with these arguments until every step has returned True and the program
-    ''' has ended. The window is closed after the last step if it is still open.
+    ''' has ended. The window is closed after the last step if it is still open; a program that
+    ''' ends before its steps are done fails, unless the step is EndsByItself.
     ''' </summary>
     Friend Sub Run(ByVal Args() As String, ByVal ParamArray Steps() As Func(Of frmMain, Boolean))
         Dim StepIndex As Integer = 0
@@ -203,6 +204,18 @@ Friend Module Steps
 
     Friend Function Shows(ByVal Form As frmMain, ByVal Text As String) As Boolean
         Return Form.lstMessages.Items.Cast(Of Object).Any(Function(Item) Item.ToString().Contains(Text))
+    End Function
+
+    ''' <summary>
+    ''' Once the window shows, adds the port to the list, as the list would show it, and chooses it.
+    ''' </summary>
+    Friend Function ChoosePort(ByVal Port As String) As Func(Of frmMain, Boolean)
+        Return Function(Form)
+                   If Not Form.Visible Then Return False
+                   Form.cbbCOMPorts.Items.Add(Port)
+                   Form.cbbCOMPorts.SelectedItem = Port
+                   Return True
+               End Function
     End Function
 
     Friend Function PressProgram(ByVal Form As frmMain) As Boolean
