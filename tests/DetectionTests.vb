@@ -4,14 +4,12 @@ Public Class DetectionTests
     Public Sub ApplicationCodeIsDetectedAndItsCodeReadThroughCommand5()
         Using Run As New ProgramRun("101 application 78 4 0")
             Run.Run({"COM1"},
-                    Function(Form)
-                        If Not Started(Form) Then Return False
+                    OnceStarted(Sub(Form)
                         Assert.Equal("YES", Form.lblSensorDetectedYesNo.Text)
                         Assert.Equal(Drawing.Color.LightGreen, Form.lblSensorDetectedYesNo.BackColor)
                         Assert.True(Form.btnProgram.Enabled)
                         Assert.Equal("PulStar V 95 ver78.hex", Form.txtHexFilePath.Text)
-                        Return True
-                    End Function)
+                    End Sub))
             Assert.Contains("Sensor Description Code of 101 received", Run.Messages)
             Assert.True(Run.SensorSaid("command 5"))
         End Using

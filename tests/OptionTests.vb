@@ -31,26 +31,22 @@ Public Class OptionTests
     Public Sub FactoryVersionShowsItsToolsAndOffersToEndOnAnException()
         Using Run As New ProgramRun("101 application 78 4 0")
             Run.Run({"COM1"},
-                    Function(Form)
-                        If Not Started(Form) Then Return False
+                    OnceStarted(Sub(Form)
                         Assert.DoesNotContain("Factory Version", Form.Text)
                         Assert.True(Form.ClientSize.Width <= Form.gbUtilities.Left)
                         Assert.True(Form.ClientSize.Height <= Form.lstMessages.Top)
-                        Return True
-                    End Function)
+                    End Sub))
         End Using
         Using Run As New ProgramRun("101 application 78 4 0")
             Run.Answers("Exception Encountered (Factory Version)") = "Yes"
             Run.Run({"COM1", "FACTORY5550100123"},
-                    Function(Form)
-                        If Not Started(Form) Then Return False
+                    OnceStarted(Sub(Form)
                         Assert.Contains("Factory Version", Form.Text)
                         Assert.True(Form.ClientSize.Width >= Form.gbUtilities.Right)
                         Assert.True(Form.ClientSize.Height >= Form.lstMessages.Bottom)
                         Form.txtIDTag.Text = "x"
                         Form.btnStatusRequest.PerformClick()
-                        Return True
-                    End Function, EndsByItself)
+                    End Sub), EndsByItself)
             Assert.Equal({"Exception Encountered (Factory Version)", "Exception Encountered (Factory Version)"}, Run.Boxes)
         End Using
     End Sub
@@ -58,12 +54,10 @@ Public Class OptionTests
     <Fact>
     Public Sub LogErrorsWritesTheErrorLogBesideTheProgram()
         Dim LogFile As String = Path.Combine(Path.GetDirectoryName(Application.ExecutablePath), "BootloaderErrorLog.txt")
-        Dim BadTag As Func(Of frmMain, Boolean) = Function(Form)
-                                                       If Not Started(Form) Then Return False
-                                                       Form.txtIDTag.Text = "x"
-                                                       Form.btnStatusRequest.PerformClick()
-                                                       Return True
-                                                   End Function
+        Dim BadTag As Func(Of frmMain, Boolean) = OnceStarted(Sub(Form)
+                                                                  Form.txtIDTag.Text = "x"
+                                                                  Form.btnStatusRequest.PerformClick()
+                                                              End Sub)
         File.Delete(LogFile)
         Using Run As New ProgramRun("101 application 78 4 0")
             Run.Run({"COM1"}, BadTag)
@@ -80,11 +74,7 @@ Public Class OptionTests
 
     <Fact>
     Public Sub CrystalMHzSetsTheBaudDivisor()
-        Dim ChangeBaud As Func(Of frmMain, Boolean) = Function(Form)
-                                                          If Not Started(Form) Then Return False
-                                                          Form.btnChangeBaud.PerformClick()
-                                                          Return True
-                                                      End Function
+        Dim ChangeBaud As Func(Of frmMain, Boolean) = OnceStarted(Sub(Form) Form.btnChangeBaud.PerformClick())
         Using Run As New ProgramRun("101 bootloader 78 4 0")
             Run.Run({"COM1", "FACTORY5550100123", "CrystalMHz=16"}, ChangeBaud, Function(Form) Run.SensorSaid("baud divisor (BRG) 10"))
         End Using
@@ -99,7 +89,7 @@ Public Class OptionTests
         SaveSetting("Omega Sensors", "UserSelections", "BootloaderCode", "0")
         SaveSetting("SyrifenSonic Software", "UserSelections", "BootloaderCode", "0")
         Using Run As New ProgramRun("101 application 78 4 0")
-            Run.Run({"COM1"}, AddressOf PressProgram, AddressOf Programmed)
+            Run.Run({"COM1"}, PressProgram, AddressOf Programmed)
         End Using
         Assert.Equal("0", Result("Omega Sensors"))
         Assert.Equal("0", Result("SyrifenSonic Software"))
@@ -141,14 +131,12 @@ Public Class OptionTests
             Run.Answers("Open") = FilePath
             Run.Run({},
                     ChoosePort(Port),
-                    Function(Form)
-                        If Not Started(Form) Then Return False
+                    OnceStarted(Sub(Form)
                         Form.cbbBaudRates.SelectedItem = "38400"
                         Form.btnBrowse.PerformClick()
                         Closed = Form
                         Form.btnExit.PerformClick()
-                        Return True
-                    End Function, EndsByItself)
+                    End Sub), EndsByItself)
         End Using
         Assert.True(Closed.IsDisposed)
         Dim SerialPort As Object = GetType(frmMain).GetField("_SerialPort", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Closed)

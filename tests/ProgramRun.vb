@@ -218,19 +218,23 @@ Friend Module Steps
                End Function
     End Function
 
-    Friend Function PressProgram(ByVal Form As frmMain) As Boolean
-        If Not Started(Form) Then Return False
-        Form.btnProgram.PerformClick()
-        Return True
+    ''' <summary>A step that waits for start-up to be over, then does this once.</summary>
+    Friend Function OnceStarted(ByVal Action As Action(Of frmMain)) As Func(Of frmMain, Boolean)
+        Return Function(Form)
+                   If Not Started(Form) Then Return False
+                   Action(Form)
+                   Return True
+               End Function
     End Function
+
+    Friend ReadOnly PressProgram As Func(Of frmMain, Boolean) = OnceStarted(Sub(Form) Form.btnProgram.PerformClick())
 
     ''' <summary>Types the path into the path box once start-up is over, then presses Program Sensor.</summary>
     Friend Function ProgramFile(ByVal FilePath As String) As Func(Of frmMain, Boolean)
-        Return Function(Form)
-                   If Not Started(Form) Then Return False
-                   Form.txtHexFilePath.Text = FilePath
-                   Return PressProgram(Form)
-               End Function
+        Return OnceStarted(Sub(Form)
+                               Form.txtHexFilePath.Text = FilePath
+                               Form.btnProgram.PerformClick()
+                           End Sub)
     End Function
 
     Friend Function Programmed(ByVal Form As frmMain) As Boolean

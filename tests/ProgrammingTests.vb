@@ -4,7 +4,7 @@ Public Class ProgrammingTests
     Public Sub EmbeddedImageIsProgrammedThroughTheBootloader()
         Using Run As New ProgramRun("101 application 78 4 0")
             Dim ProgressBar As Integer
-            Run.Run({"COM1"}, AddressOf PressProgram,
+            Run.Run({"COM1"}, PressProgram,
                     Function(Form)
                         ProgressBar = Form.pbBL.Value
                         Return Programmed(Form)
@@ -16,7 +16,7 @@ Public Class ProgrammingTests
             Assert.True(ProgressBar > 0)
         End Using
         Using Run As New ProgramRun("101 bootloader 78 4 0")
-            Run.Run({"COM1"}, AddressOf PressProgram, AddressOf Programmed)
+            Run.Run({"COM1"}, PressProgram, AddressOf Programmed)
             Assert.True(Run.SensorSaid("programming done"))
             Assert.False(Run.SensorSaid("command 135"))
         End Using
@@ -31,15 +31,14 @@ Public Class ProgrammingTests
             ' Mono's dialog opens nothing from the default c:\, which is no folder here.
             Settings.InitialBrowseFolder = Path.GetTempPath()
             Run.Run({"COM1"},
-                    Function(Form)
-                        If Not Started(Form) Then Return False
+                    OnceStarted(Sub(Form)
                         Form.btnBrowse.PerformClick()
                         Assert.Equal(FilePath, Form.txtHexFilePath.Text)
                         Assert.Equal(FilePath, Settings.LastHexFilePath)
                         Assert.Equal(Run.Folder, Settings.InitialBrowseFolder)
                         Assert.True(Form.btnProgram.Enabled)
-                        Return PressProgram(Form)
-                    End Function,
+                        Form.btnProgram.PerformClick()
+                    End Sub),
                     Function(Form)
                         If Not Programmed(Form) Then Return False
                         Assert.Equal(41, Form.pbBL.Maximum)
