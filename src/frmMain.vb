@@ -1291,7 +1291,7 @@ Partial Public Class frmMain
                             ' The checksum is the sum of the first five bytes mod 256. For
                             ' example, 0xAA, 0x00, 0x03, 0x00, 0x00 sums to 173, so byte 5 must be
                             ' 173 (0xAD).
-                            Dim SumRcvdBytes As Integer = (ResponseArray(0) + ResponseArray(1) + ResponseArray(2) + ResponseArray(3) + ResponseArray(4)) Mod 256
+                            Dim SumRcvdBytes As Integer = (CInt(ResponseArray(0)) + ResponseArray(1) + ResponseArray(2) + ResponseArray(3) + ResponseArray(4)) Mod 256
                             If ResponseArray(5) <> SumRcvdBytes Then
                                 Message("Bad Checksum")
                                 Exit Sub
@@ -1329,7 +1329,7 @@ Partial Public Class frmMain
                             End If
 
                             If CommandSent = 123 Then 'If bytes received (typically, 1st byte 7B), lets make sure there is an expected "response". (Ignore the other 5)
-                                SumRcvdBytes = (ResponseArray(0) + ResponseArray(1) + ResponseArray(2) + ResponseArray(3) + ResponseArray(4)) Mod 256
+                                SumRcvdBytes = (CInt(ResponseArray(0)) + ResponseArray(1) + ResponseArray(2) + ResponseArray(3) + ResponseArray(4)) Mod 256
                                 If ResponseArray(5) <> SumRcvdBytes Then
                                     Message("Bad Checksum")
                                     Exit Sub
@@ -1417,7 +1417,7 @@ Partial Public Class frmMain
                         If BytesReceivedBack = 3 Then
                             ResponseExpected1stByte = 0
 
-                            Dim SumRcvdBytes As Integer = (ResponseArray(0) + ResponseArray(1)) Mod 256
+                            Dim SumRcvdBytes As Integer = (CInt(ResponseArray(0)) + ResponseArray(1)) Mod 256
                             If ResponseArray(0) = &H82 And ResponseArray(2) = SumRcvdBytes Then
                                 Message("Sensor Code = " + ResponseArray(1).ToString + ".")
                                 SensorCode = ResponseArray(1)
@@ -1481,7 +1481,7 @@ Partial Public Class frmMain
                         If BytesReceivedBack = 3 Then
                             ResponseExpected1stByte = 0
 
-                            Dim SumRcvdBytes As Integer = (ResponseArray(0) + ResponseArray(1)) Mod 256
+                            Dim SumRcvdBytes As Integer = (CInt(ResponseArray(0)) + ResponseArray(1)) Mod 256
                             If ResponseArray(0) = &H89 And ResponseArray(2) = SumRcvdBytes Then
                                 Message("Bootloader Version = " + ResponseArray(1).ToString + ".")
                                 ValidBLverAnswer = 1    '1=YES; 0 = NO; 2 = Testing in progress)

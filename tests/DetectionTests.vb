@@ -24,6 +24,11 @@ Public Class DetectionTests
             Assert.Contains("Bootloader Version = 4.", Run.Messages)
             Assert.False(Run.SensorSaid("command 5"))
         End Using
+        ' 0x82 and a code from 126 on sum past a byte.
+        Using Run As New ProgramRun("141 bootloader 76 4 0")
+            Run.Run({"COM1"}, Function(Form) Started(Form) AndAlso Form.txtHexFilePath.Text = "PulStar I 95 ver76.hex")
+            Assert.Contains("Sensor Code = 141.", Run.Messages)
+        End Using
     End Sub
 
     <Fact>
