@@ -216,11 +216,13 @@ Partial Public Class frmMain
             tmrDetectSensor.Interval = 1000
             tmrDetectSensor.Enabled = True
             ' Startup blocks here, pumping messages, while tmrDetectSensor sends a status request
-            ' every second. The loop ends only when a status reply sets 0 (application) or 1
-            ' (bootloader).
-            While BootloaderIsRunning = 2
+            ' every second. The loop ends when a status reply sets 0 (application) or 1
+            ' (bootloader), or when the polling stops with neither (a reply that sets no state, or
+            ' the window closing), and then startup ends here.
+            While BootloaderIsRunning = 2 And tmrDetectSensor.Enabled
                 Application.DoEvents()
             End While
+            If BootloaderIsRunning = 2 Then Exit Sub
             Message("BootloaderIsRunning = " + BootloaderIsRunning.ToString)   '0 = No, timeoutocurred 1=Yes
 
             WaitMSecs(100)

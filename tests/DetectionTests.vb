@@ -42,6 +42,20 @@ Public Class DetectionTests
     End Sub
 
     <Fact>
+    Public Sub ExitEndsTheProgramWhileNoSensorAnswers()
+        Using Run As New ProgramRun("101 application 78 4 0")
+            ' No COM2 here: the port does not open and start-up waits for a status reply.
+            Run.Run({"COM2"},
+                    Function(Form)
+                        If Not Form.tmrDetectSensor.Enabled Then Return False
+                        Form.btnExit.PerformClick()
+                        Return True
+                    End Function, EndsByItself)
+            Assert.Contains("Comm Port Problem", Run.Boxes)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub UnknownSensorCodeKeepsTheLastHexFile()
         Using Run As New ProgramRun("200 application 78 4 0")
             Dim HexPath As String = Path.Combine(Run.Folder, "last.hex")

@@ -19,8 +19,6 @@ Public Class OptionTests
     <Fact>
     Public Sub CloseWhenDoneEndsTheProgramAfterASuccessfulUpload()
         Using Run As New ProgramRun("101 application 78 4 0")
-            ' Long enough to end after Program Sensor's last wait: Mono loses the close of the
-            ' main window made inside a nested DoEvents, and the program would not end.
             Run.Run({"COM1", "CLOSEWHENDONE"}, ProgramFile(Run.HexFile(101, 40)), EndsByItself)
             Assert.True(OverallSuccess)
             Assert.True(Run.SensorSaid("programming done"))

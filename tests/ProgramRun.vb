@@ -68,10 +68,15 @@ Friend Class ProgramRun
                 AddHandler Answerer.Tick, Sub() AnswerBoxes()
                 Dim Driver As New Windows.Forms.Timer With {.Interval = 50}
                 Dim Deadline As Date = Now.AddSeconds(60)
+                Dim Last As frmMain = Nothing
                 AddHandler Driver.Tick,
                     Sub()
                         Dim Form As frmMain = Application.OpenForms.OfType(Of frmMain).FirstOrDefault()
+                        ' Mono loses the quit of a main window closed inside a nested DoEvents, which
+                        ' Windows keeps: once the window is disposed, the message loop is ended here.
+                        If Form Is Nothing AndAlso Last IsNot Nothing AndAlso Last.IsDisposed Then Application.ExitThread()
                         If Form Is Nothing Then Exit Sub
+                        Last = Form
                         Messages = String.Join(vbLf, Form.lstMessages.Items.Cast(Of Object))
                         If Now > Deadline Then
                             Failure = "step " & StepIndex & " did not happen in time"
