@@ -136,8 +136,8 @@ Partial Public Class frmMain
             tmrStartUp.Enabled = False
             Application.DoEvents()
             Message("-- tmrStartUp.Tick --")
-            ' DataReceived runs on a serial worker thread and updates controls directly. Turning
-            ' this check off stops WinForms from throwing on those updates.
+            ' DataReceived hands its work to this thread (see SerialPort_DataReceived), so no
+            ' cross-thread update needs this check off.
             System.Windows.Forms.Control.CheckForIllegalCrossThreadCalls = False
 
             Me.Text = Me.Text + "  " + Application.ProductVersion
@@ -1255,7 +1255,15 @@ Partial Public Class frmMain
 
     Private Sub SerialPort_DataReceived(ByVal sender As Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles SerialPort.DataReceived
         Dim SerialByte As Byte
+        ' The port raises this on a worker thread. The work is handed to the window's thread,
+        ' which owns the controls, timers and flags below.
+        If InvokeRequired Then
+            BeginInvoke(New IO.Ports.SerialDataReceivedEventHandler(AddressOf SerialPort_DataReceived), sender, e)
+            Exit Sub
+        End If
         Try
+            ' An earlier handing-on may have read these bytes already, and ReadByte would wait.
+            If SerialPort.BytesToRead = 0 Then Exit Sub
             Do
                 Dim ResponseText As String
                 SerialByte = SerialPort.ReadByte()

@@ -37,11 +37,11 @@ Namespace Global.System.IO.Ports
                     OpenFiles(FullPath) = PortFile
                 End If
             End SyncLock
-            PortFile.Attach(Me, Threading.SynchronizationContext.Current)
+            PortFile.Attach(Me)
         End Sub
 
         Public Sub Close()
-            If IsOpen Then PortFile.Attach(Nothing, Nothing)
+            If IsOpen Then PortFile.Attach(Nothing)
         End Sub
 
         Public ReadOnly Property BytesToRead As Integer
@@ -82,8 +82,8 @@ Namespace Global.System.IO.Ports
             If Not IsOpen Then Throw New InvalidOperationException("The port is closed.")
         End Sub
 
-        ' Runs on the thread that opened the port. A posted call can come after the bytes were
-        ' read by an earlier one, and then there is nothing to report.
+        ' Runs on a thread-pool thread, as the real class raises the event. A queued call can
+        ' come after the bytes were read by an earlier one, and then there is nothing to report.
         Friend Sub RaiseDataReceived(ByVal State As Object)
             If IsOpen AndAlso BytesToRead >= ReceivedBytesThreshold Then RaiseEvent DataReceived(Me, Nothing)
         End Sub
@@ -96,7 +96,6 @@ Namespace Global.System.IO.Ports
         Friend ReadOnly Received As New Queue(Of Byte)
         Friend Owner As SerialPort
         Friend Ended As Boolean
-        Private Context As Threading.SynchronizationContext
 
         Friend Sub New(ByVal FullPath As String)
             Reader = New FileStream(FullPath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite, 1)
@@ -106,10 +105,9 @@ Namespace Global.System.IO.Ports
             ReaderThread.Start()
         End Sub
 
-        Friend Sub Attach(ByVal Port As SerialPort, ByVal PortContext As Threading.SynchronizationContext)
+        Friend Sub Attach(ByVal Port As SerialPort)
             SyncLock Me
                 Owner = Port
-                Context = PortContext
                 Received.Clear()
                 Threading.Monitor.PulseAll(Me)
             End SyncLock
@@ -126,10 +124,8 @@ Namespace Global.System.IO.Ports
                         Threading.Thread.Sleep(10)
                     Else
                         Dim Port As SerialPort
-                        Dim PortContext As Threading.SynchronizationContext
                         SyncLock Me
                             Port = Owner
-                            PortContext = Context
                             ' Bytes that arrive while the port is closed are dropped.
                             If Port IsNot Nothing Then
                                 For I As Integer = 0 To Count - 1
@@ -138,12 +134,7 @@ Namespace Global.System.IO.Ports
                                 Threading.Monitor.PulseAll(Me)
                             End If
                         End SyncLock
-                        If Port Is Nothing Then
-                        ElseIf PortContext Is Nothing Then
-                            Port.RaiseDataReceived(Nothing)
-                        Else
-                            PortContext.Post(AddressOf Port.RaiseDataReceived, Nothing)
-                        End If
+                        If Port IsNot Nothing Then Threading.ThreadPool.QueueUserWorkItem(AddressOf Port.RaiseDataReceived)
                     End If
                 Loop
             Catch ex As Exception
