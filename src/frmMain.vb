@@ -186,6 +186,7 @@ Partial Public Class frmMain
             cbbBaudRates.Items.Add("115200")
             Try
                 cbbBaudRates.SelectedIndex = cbbBaudRates.FindString(My.Settings.Baud)
+                If cbbBaudRates.SelectedIndex < 0 Then cbbBaudRates.SelectedIndex = cbbBaudRates.FindString("19200")
             Catch ex As Exception
                 cbbBaudRates.SelectedIndex = cbbBaudRates.FindString("19200")
             End Try
@@ -349,6 +350,7 @@ Partial Public Class frmMain
             Try
                 ' With no ports listed, index 0 raises, and the outer handler reports it.
                 cbbCOMPorts.SelectedIndex = cbbCOMPorts.FindString(My.Settings.CommPort)
+                If cbbCOMPorts.SelectedIndex < 0 Then cbbCOMPorts.SelectedIndex = 0
             Catch ex As Exception
                 'If it was not found, use the 1st port in the list
                 cbbCOMPorts.SelectedIndex = 0
@@ -772,14 +774,14 @@ Partial Public Class frmMain
                     ' StartAdd 32176 the byte at offset 12 is read from Mid(S, 34, 2).
                     Dim SensorCodeInFile As Integer = Convert.ToInt32(Mid(S, 10 + (32188 - StartAdd) * 2, 2), 16)
                     If SensorCode <> SensorCodeInFile Then   'This means we're trying to program sensor with the wrong firmware.
-                        ' In factory builds a Yes sets the return to True. The mismatch notice
-                        ' below is still shown, and the caller then proceeds.
+                        ' In factory builds a Yes sets the return to True, and the caller then
+                        ' proceeds. Otherwise the user is told that programming will not occur.
                         If FactoryVersion Then
                             If MsgBox("Factory Version Message:" + vbCrLf + "Wrong File (" + txtHexFilePath.Text + ") for Sensor (Sensor Code = " + CStr(SensorCode) + ")" + vbCrLf + "Continue Programming Anyway?", MsgBoxStyle.YesNo, "File/Sensor Mismatch") = MsgBoxResult.Yes Then
                                 RetVal = True
                             End If
                         End If
-                        MsgBox("The selected file is not a proper firmware file for the on-line sensor. Programming will not occur.", MsgBoxStyle.OkOnly, "File/Sensor Mismatch")
+                        If Not RetVal Then MsgBox("The selected file is not a proper firmware file for the on-line sensor. Programming will not occur.", MsgBoxStyle.OkOnly, "File/Sensor Mismatch")
                         Return RetVal
                     End If
                     RetVal = True

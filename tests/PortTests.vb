@@ -12,6 +12,7 @@ Public Class PortTests
                     ChoosePort(Port),
                     AddressOf Started,
                     Function(Form)
+                        Assert.Equal(Port, Settings.CommPort)
                         Form.cbbBaudRates.SelectedItem = "57600"
                         Form.btnRefreshPortList.PerformClick()
                         Assert.Equal(New Microsoft.VisualBasic.Devices.Ports().SerialPortNames.Count, Form.cbbCOMPorts.Items.Count)
@@ -19,7 +20,6 @@ Public Class PortTests
                         Return True
                     End Function)
             Assert.Contains("Port " & Port & " opened", Run.Messages)
-            Assert.Equal(Port, Settings.CommPort)
             Assert.Equal("57600", Settings.Baud)
         End Using
     End Sub

@@ -212,11 +212,12 @@ Friend Module Steps
     End Function
 
     ''' <summary>
-    ''' Once the window shows, adds the port to the list, as the list would show it, and chooses it.
+    ''' Once start-up looks for a sensor, adds the port to the list, as the list would show it, and
+    ''' chooses it.
     ''' </summary>
     Friend Function ChoosePort(ByVal Port As String) As Func(Of frmMain, Boolean)
         Return Function(Form)
-                   If Not Form.Visible Then Return False
+                   If Not Form.tmrDetectSensor.Enabled Then Return False
                    Form.cbbCOMPorts.Items.Add(Port)
                    Form.cbbCOMPorts.SelectedItem = Port
                    Return True
