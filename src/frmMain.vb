@@ -1257,13 +1257,13 @@ Partial Public Class frmMain
 
     Private Sub SerialPort_DataReceived(ByVal sender As Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles SerialPort.DataReceived
         Dim SerialByte As Byte
-        ' The port raises this on a worker thread. The work is handed to the window's thread,
-        ' which owns the controls, timers and flags below.
-        If InvokeRequired Then
-            BeginInvoke(New IO.Ports.SerialDataReceivedEventHandler(AddressOf SerialPort_DataReceived), sender, e)
-            Exit Sub
-        End If
         Try
+            ' The port raises this on a worker thread. The work is handed to the window's thread,
+            ' which owns the controls, timers and flags below.
+            If InvokeRequired Then
+                BeginInvoke(New IO.Ports.SerialDataReceivedEventHandler(AddressOf SerialPort_DataReceived), sender, e)
+                Exit Sub
+            End If
             ' An earlier handing-on may have read these bytes already, and ReadByte would wait.
             If SerialPort.BytesToRead = 0 Then Exit Sub
             Do
