@@ -45,12 +45,7 @@ Public Class DetectionTests
     Public Sub ExitEndsTheProgramWhileNoSensorAnswers()
         Using Run As New ProgramRun("101 application 78 4 0")
             ' No COM2 here: the port does not open and start-up waits for a status reply.
-            Run.Run({"COM2"},
-                    Function(Form)
-                        If Not Form.tmrDetectSensor.Enabled Then Return False
-                        Form.btnExit.PerformClick()
-                        Return True
-                    End Function, EndsByItself)
+            Run.Run({"COM2"}, OnceLooking(Sub(Form) Form.btnExit.PerformClick()), EndsByItself)
             Assert.Contains("Comm Port Problem", Run.Boxes)
         End Using
     End Sub

@@ -216,10 +216,17 @@ Friend Module Steps
     ''' chooses it.
     ''' </summary>
     Friend Function ChoosePort(ByVal Port As String) As Func(Of frmMain, Boolean)
+        Return OnceLooking(Sub(Form)
+                               Form.cbbCOMPorts.Items.Add(Port)
+                               Form.cbbCOMPorts.SelectedItem = Port
+                           End Sub)
+    End Function
+
+    ''' <summary>A step that waits for start-up to look for a sensor, then does this once.</summary>
+    Friend Function OnceLooking(ByVal Action As Action(Of frmMain)) As Func(Of frmMain, Boolean)
         Return Function(Form)
                    If Not Form.tmrDetectSensor.Enabled Then Return False
-                   Form.cbbCOMPorts.Items.Add(Port)
-                   Form.cbbCOMPorts.SelectedItem = Port
+                   Action(Form)
                    Return True
                End Function
     End Function
