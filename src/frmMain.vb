@@ -16,41 +16,35 @@ Partial Public Class frmMain
     Dim Base As Double
     Dim Time As Double
     Dim Freq As Double
-    Dim Temp, TempLow, TempHigh As Double
+    Dim TempLow, TempHigh As Double
     Public TicksPerUsec As Double
 
     Public Sub WaitUSecs(ByRef uSecs As Double)
-        Dim uSecVal As Double
-        uSecVal = uSecs
         StartTimer()
         Do
-        Loop While ElapsedTime() < uSecVal
+        Loop While ElapsedTime() < uSecs
     End Sub
     ''' <summary>
     ''' InitializePrecisionTimer and StartTimer must run first. Otherwise TicksPerUsec is 0 or the
     ''' base is unset.
     ''' </summary>
     Friend Function ElapsedTime() As Double
-        Dim Temp As Double
         Response = QueryPerformanceCounter(LargeTime)
         Base = CLargeToDbl(LargeBase.LowBits, LargeBase.HighBits)
         Time = CLargeToDbl(LargeTime.LowBits, LargeTime.HighBits)
-        Temp = (Time - Base) / TicksPerUsec   'Time since start of timing in usecs
-        Return Temp
+        Return (Time - Base) / TicksPerUsec   'Time since start of timing in usecs
     End Function
     Friend Function InitializePrecisionTimer() As Double
-        Dim Temp As Double
         Response = QueryPerformanceFrequency(LargeFreq)
         If Response = 0 Then
             Err.Source = "uSecTimer Object"
             Err.Description = "The hardware does not support high resolution timing"
             Err.Raise(vbObjectError + 1111)
         End If
-        Temp = CLargeToDbl(LargeFreq.LowBits, LargeFreq.HighBits)
         Freq = CLargeToDbl(LargeFreq.LowBits, LargeFreq.HighBits)
         ' For example, a 10,000,000 Hz counter gives 10 ticks per microsecond.
         TicksPerUsec = Freq / 1000000.0 '# of ticks in 1 usec
-        Return Temp
+        Return Freq
     End Function
     Friend Sub StartTimer()
         Response = QueryPerformanceCounter(LargeBase)
