@@ -338,7 +338,7 @@ Partial Public Class frmMain
         Try
             cbbCOMPorts.Items.Clear()
             For I As Integer = 0 To My.Computer.Ports.SerialPortNames.Count - 1
-                cbbCOMPorts.Items.Add((My.Computer.Ports.SerialPortNames(I)))
+                cbbCOMPorts.Items.Add(My.Computer.Ports.SerialPortNames(I))
             Next
 
             Try
@@ -639,8 +639,7 @@ Partial Public Class frmMain
         Else
             Try
                 If PbVal < 0 Then
-                    Dim AbsUpdateBootloaderPercentageCompleteVal As Integer = Math.Abs(PbVal)
-                    SaveSetting(M300AppTitle, "UserSelections", "BootloaderCode", AbsUpdateBootloaderPercentageCompleteVal.ToString)
+                    SaveSetting(M300AppTitle, "UserSelections", "BootloaderCode", Math.Abs(PbVal).ToString)
                     Exit Sub
                 End If
                 Dim PercentComplete As Integer
@@ -1221,14 +1220,12 @@ Partial Public Class frmMain
             ' The maximum is the index of the last line, so a 400-line file gives 399. An empty
             ' file gives -1, which the progress bar rejects, ending in the handler with False.
             pbBL.Maximum = I - 1
-            Dim MsgBoxResult As MsgBoxResult
             ' The last line must be the Intel HEX end-of-file record. Anything else needs the
             ' user's consent.
             If HexFile(I - 1) <> ":00000001FF" Then
-                MsgBoxResult = MsgBox("Unexpected data in file." + vbCrLf + _
+                If MsgBox("Unexpected data in file." + vbCrLf + _
                           "Are you sure you want to program using this file?", _
-                          MsgBoxStyle.YesNo, "Suspicious File")
-                If MsgBoxResult = MsgBoxResult.No Then Exit Function
+                          MsgBoxStyle.YesNo, "Suspicious File") = MsgBoxResult.No Then Exit Function
             End If
 
             'At this point we have & HexFile() where each element represents a line of the hex file.
