@@ -303,14 +303,12 @@ Partial Public Class frmMain
     End Sub
 
     Private Function DetermineBootloaderIsRunningStatus() As Boolean
-        Dim RetVal As Boolean
         Dim FailedCount, FailedLimit As Long
 
         ' The sensor gets three status requests of 300 ms each, and then the user chooses whether
         ' to keep trying. Declining returns False.
         BootloaderIsRunning = 2
 
-        RetVal = False
         FailedLimit = 3
         FailedCount = 0
         While True
@@ -321,12 +319,11 @@ Partial Public Class frmMain
             If FailedCount >= FailedLimit Then
                 If MsgBox("There is a problem communicating with the sensor." + vbCrLf + vbCrLf + _
                           "Try again?", MsgBoxStyle.YesNo, "Communication Problem") _
-                                                   <> vbYes Then Exit Function
+                                                   <> vbYes Then Return False
                 FailedCount = 0
             End If
         End While
-        RetVal = True
-        Return RetVal
+        Return True
     End Function
 
     Private Sub PcAndSensor19200Baud()
@@ -713,11 +710,8 @@ Partial Public Class frmMain
     End Sub
 
     Private Function SetSensorCode(ByVal ViaBootloader As Boolean) As Boolean
-        Dim RetVal As Boolean
-
         SetSensorCode = False
 
-        RetVal = False
         ' -1 is the "no answer yet" marker. Only a 0x82 reply or a valid command-5 reply replaces
         ' it.
         SensorCode = -1
@@ -743,8 +737,7 @@ Partial Public Class frmMain
             End If
         End While
 
-        RetVal = True
-        Return RetVal
+        Return True
     End Function
 
     Private Function CorrectFirmwareForModel() As Boolean
