@@ -909,7 +909,7 @@ Partial Public Class frmMain
     ''' Disabling and then re-enabling the timer restarts the full interval. The waiting loops treat
     ''' Enabled as "still waiting".
     ''' </summary>
-    Private Sub InitTimeOut(Optional ByVal mSec As Integer = 300)
+    Private Sub InitTimeOut(Optional ByVal mSec As Integer = WaitTimeMSec)
         Try
             tmrSensorResponseTimeout.Interval = mSec
             tmrSensorResponseTimeout.Enabled = False
