@@ -726,11 +726,11 @@ Partial Public Class frmMain
         End If
 
         ' The answer has 300 ms. After that, the user is told to cycle power and False is
-        ' returned.
+        ' returned. An answer handled in the same DoEvents as the timer's tick still counts.
         InitTimeOut(WaitTimeMSec)
         While SensorCode = -1
             Application.DoEvents()
-            If Not tmrSensorResponseTimeout.Enabled Then
+            If SensorCode = -1 And Not tmrSensorResponseTimeout.Enabled Then
                 MsgBox("No valid response from sensor. Cycle sensor power before trying again.", MsgBoxStyle.OkOnly, "Non-responsive Sensor")
                 ShowedCyclePowerMessage = True
                 Exit Function
