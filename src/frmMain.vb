@@ -483,7 +483,6 @@ Partial Public Class frmMain
 
     Private Sub PrepareForResponse(ByVal CommandNumber As Byte)
         Try
-            GotResponse = False
             ResponseExpected1stByte = CommandNumber
             ' The 6-byte commands collapse to 1 so they share one framing branch. Command 132
             ' (0x84) maps to 0, so its answer is read as a bootloader-initiated byte. Every other
@@ -790,8 +789,10 @@ Partial Public Class frmMain
             CommandArray(0) = &H84
 
             ' 0 makes the next byte read as bootloader-initiated (0x85, 0x86 or 0x88). The next
-            ' line request starts from zero.
+            ' line request starts from zero. GotResponse is cleared only here, so the first line
+            ' request still counts after later frames have come.
             PrepareForResponse(0)
+            GotResponse = False
             SendSerialBytes(CommandArray)
             Message("'Start Bootloading' command sent to the sensor.")
             LineNumber = 0
