@@ -12,7 +12,7 @@ Friend Class ProgramRun
     Friend ReadOnly Answers As New Dictionary(Of String, String)
     Friend ReadOnly Boxes As New List(Of String)
     Friend Messages As String = ""
-    Private ReadOnly Socat As Process
+    Friend ReadOnly Socat As Process
     Private ReadOnly SensorLog As New Text.StringBuilder
 
     Friend Sub New(ByVal SensorArgs As String)

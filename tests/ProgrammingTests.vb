@@ -97,4 +97,24 @@ Public Class ProgrammingTests
             Assert.False(OverallSuccess)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub SensorThatAnswersIsProgrammedWhenTheMessageListIsLong()
+        ' About what ten uploads leave in the list: under Mono each message then takes tens of
+        ' milliseconds, and a reply and a timer's tick can be handled in one DoEvents call.
+        Using Run As New ProgramRun("101 application 78 4 0")
+            Run.Run({"COM1"},
+                    OnceLooking(Sub(Form) Form.lstMessages.Items.AddRange(Enumerable.Range(1, 1000).Cast(Of Object).ToArray())),
+                    PressProgram,
+                    Function(Form) Programmed(Form) AndAlso Not Form.ProgButtonClickHandlerInProgress,
+                    Function(Form)
+                        ' A sensor that has gone still gets the box, also after a good upload.
+                        Run.Socat.Kill()
+                        Form.btnOrigProg.PerformClick()
+                        Return True
+                    End Function)
+            Assert.True(Run.SensorSaid("programming done"))
+            Assert.Equal({"Non Responsive Sensor"}, Run.Boxes)
+        End Using
+    End Sub
 End Class
